@@ -292,6 +292,7 @@ Sub CreazioneDatabase1(ByRef Testo As String)
         linea = LineInput(nf)
     Loop
 
+    DAODBEngine_NewE_Return = 0
     pos = 1
     TabDefLetta = TagliaTesto(linea, pos)
     tab = db.TableDefs(TabDefLetta)

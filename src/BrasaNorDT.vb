@@ -1,0 +1,3 @@
+Public Class BrasaNorDT
+
+End Class
