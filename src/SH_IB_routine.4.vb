@@ -264,7 +264,7 @@ Partial Module SH_IB_routine
         'INVIO RICHIESTA
         BrasaNorDT.TextBox1.Text = TmpSend
 
-        RecLine = SendPostRequest("https://api.taltavio.net/v1/SetAvailabilityRates.cfm", TmpSend)
+        RecLine = SendPostRequest(If(Environ("TALTAVIO") > "", Environ("TALTAVIO"), "https://api.taltavio.net/v1/") & "SetAvailabilityRates.cfm", TmpSend)
 
         BrasaNorDT.TextBox2.Text = RecLine
 

@@ -13,7 +13,7 @@ Partial Module SH_IB_routine
     Public ParPax As Integer
 
     Public NumPren As String
-    Public GiorniMese(12) As Integer
+    Public GiorniMese() As Integer = {0, 31, 28, 31, 30, 31, 30, 31, 31, 30, 31, 30, 31}
 
     Public nf As Integer
     Public riga As String

@@ -12,7 +12,7 @@ Public MustInherit Class DataTest
         Environment.CurrentDirectory = Folder
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         Environment.CurrentDirectory = Path.GetTempPath()
         Directory.Delete(Folder, True)
     End Sub
