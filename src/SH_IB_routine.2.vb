@@ -66,7 +66,7 @@ Partial Module SH_IB_routine
             If RSWbRes.Fields("Status").Value = "Cancelled" Then
                 ' The availability call is made with 0 here, before the reservation is marked
                 ' "A", and with 1 after a new reservation is saved.
-                Call AggDispoMon_old("P", NumPren, 0)
+                Call AggDispoMon("P", NumPren, 0)
                 MsgBox("Cancellata prenotazione n. " & RS_Res.Fields("NumeroPrenotazione").Value & " (" & RS_Res.Fields("NomeCliente").Value & ")", MsgBoxStyle.Exclamation, "TaltaVio")
                 RS_Res.Edit()
                 ' Cancellation keeps the rows and sets the type to "A" on the reservation and
@@ -83,8 +83,9 @@ Partial Module SH_IB_routine
                     RS_Room.FindNext("NumeroPrenotazione = " & NumPren)
                 Loop
                 ' Writing files T0 through TNTERM signals the workstations to refresh. That is
-                ' NTERM + 1 files, because the loop includes 0.
-                For i = 0 To Environ("NTERM")
+                ' NTERM + 1 files, because the loop includes 0; Val turns an unset NTERM into 0,
+                ' so only T0 is written then.
+                For i = 0 To Val(Environ("NTERM"))
                     NF = FreeFile()
                     FileOpen(NF, "T" & i, OpenMode.Output)
                     Print(NF, " " & Chr(13) & Chr(10))
@@ -303,7 +304,7 @@ Partial Module SH_IB_routine
             db.Close()
             DBRoom.Close()
 
-            Call AggDispoMon_old("P", NumPren, 1)
+            Call AggDispoMon("P", NumPren, 1)
             MsgBox("Numero assegnato alla prenotazione : " & NumPren, MsgBoxStyle.OkOnly, "TaltaVio")
 
             ' Val turns an unset NTERM into 0, so only T0 is written in that case.
