@@ -36,6 +36,15 @@ Public MustInherit Class DataTest
         Rs.Update()
     End Sub
 
+    ' A port on 127.0.0.1 where nothing listens.
+    Protected Shared Function FreePort() As Integer
+        Dim Probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Probe.Start()
+        Dim Port As Integer = CType(Probe.LocalEndpoint, Net.IPEndPoint).Port
+        Probe.Stop()
+        Return Port
+    End Function
+
     ' Runs Work, answering each message box it opens (they are modal); returns their texts.
     Protected Shared Function Answering(ByVal Work As Action) As List(Of String)
         Dim Texts As New List(Of String)

@@ -8,10 +8,7 @@ Public Class InventoryTests
     Private ReadOnly Tomorrow As Date = Date.Today.AddDays(1)
 
     Public Sub New()
-        Dim Probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        Probe.Start()
-        Dim Port As Integer = CType(Probe.LocalEndpoint, Net.IPEndPoint).Port
-        Probe.Stop()
+        Dim Port As Integer = FreePort()
         Service = TaltaVio.TaltaVio.Start(Port, "7", "hotel", "segreta")
         Address = "http://127.0.0.1:" & Port & "/v1/"
         Environment.SetEnvironmentVariable("TALTAVIO", Address)

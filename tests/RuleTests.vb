@@ -52,10 +52,7 @@ Public Class RuleTests
 
     <Fact>
     Public Sub SendGetRequestAsksWithTheAccountAndGivesTheFailureAsText()
-        Dim Probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        Probe.Start()
-        Dim Port As Integer = CType(Probe.LocalEndpoint, Net.IPEndPoint).Port
-        Probe.Stop()
+        Dim Port As Integer = FreePort()
         Dim Address As String = "http://127.0.0.1:" & Port & "/v1/GetAvailability.cfm"
         Assert.False(String.IsNullOrEmpty(SendGetRequest(Address, "hotel", "segreta", "7")))
 
