@@ -137,19 +137,18 @@ Partial Module SH_IB_routine
             ' does not overlap.
             SchCli = DBScheda_Cliente.OpenRecordset("Select NumeroProgressivo,NumeroPrenotazione From Scheda_Cliente Where NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Replace(Camera, "'", "''") & "' and Partito <> 'S' and DataArrivo < '" & Dafa2 & "' and DataPartenza > '" & Dafa & "'", RecordsetTypeEnum.dbOpenDynaset)
             If SchCli.RecordCount > 0 Then
-                Stat = 0
                 SchCli.FindFirst("NumeroProgressivo > 0")
                 Do While SchCli.NoMatch = False
-                    StrApp = "Trovato Cliente n. " & SchCli.Fields("NumeroProgressivo").Value
-                    ' A guest row whose progressive number or booking number equals Codice sets
-                    ' the result back to free, so the booking being checked does not block its own
-                    ' room.
-                    If SchCli.Fields("NumeroProgressivo").Value = Codice Or (SchCli.Fields("NumeroPrenotazione").Value = Codice And Codice > 0) Then
-                        Stat = 1
+                    ' Only a guest row whose progressive number or booking number is not Codice
+                    ' blocks, so the booking being checked does not block its own room.
+                    If Not (SchCli.Fields("NumeroProgressivo").Value = Codice Or (SchCli.Fields("NumeroPrenotazione").Value = Codice And Codice > 0)) Then
+                        Stat = 0
+                        StrApp = "Trovato Cliente n. " & SchCli.Fields("NumeroProgressivo").Value
                     End If
                     SchCli.FindNext("NumeroProgressivo > 0")
                 Loop
             End If
+            DBScheda_Cliente.Close()
 
         End If
 
@@ -172,6 +171,7 @@ Partial Module SH_IB_routine
             End If
             CamPren.FindNext("NumeroPrenotazione > 0")
         Loop
+        DBCameraPrenotazioni.Close()
 
 
         ' 1 means free and 0 means blocked; StrApp keeps the last reason found.

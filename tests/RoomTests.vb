@@ -59,5 +59,14 @@ Public Class RoomTests
         ' A new option does not look at the guests.
         Assert.Equal(1, CtrlDispo3("103", Arrival, Departure, "O", 0))
         Assert.Equal(1, CtrlDispo3("101", Arrival, Departure, "P", 0))
+
+        ' The booking's own guest does not free a room that is out of service or shared with
+        ' another guest.
+        Add("Scheda_Cliente", "Scheda_Cliente", "NumeroHotel", 1, "NumeroCamera", "102", "Partito", "N", "DataArrivo", "20270310", "DataPartenza", "20270313", "NumeroProgressivo", 6, "NumeroPrenotazione", 9)
+        Add("Scheda_Cliente", "Scheda_Cliente", "NumeroHotel", 1, "NumeroCamera", "103", "Partito", "N", "DataArrivo", "20270310", "DataPartenza", "20270313", "NumeroProgressivo", 7, "NumeroPrenotazione", 9)
+        Assert.Equal(0, CtrlDispo3("102", Arrival, Departure, "P", 9))
+        Assert.Equal("Trovata Camera Inagibile", StrApp)
+        Assert.Equal(0, CtrlDispo3("103", Arrival, Departure, "P", 9))
+        Assert.Equal("Trovato Cliente n. 5", StrApp)
     End Sub
 End Class
