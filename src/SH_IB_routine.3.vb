@@ -16,7 +16,7 @@ Public Function ParamGenerali(ByVal Indice As String) As String
             End If
         Loop
         FileClose(handle)
-        ParamGenerali = Left(DatoLetto, 1)
+        ParamGenerali = If(uscita = 1, Left(DatoLetto, 1), "N")
     Else
         ParamGenerali = "N"
     End If
@@ -26,7 +26,7 @@ Public Function Bisestile(ByVal Anno As Integer) As Integer
     Dim Resto As Integer
     DivisioneIntera = Int(Anno / 4)
     Resto = Anno - (DivisioneIntera * 4)
-    If Resto = 0 Then
+    If Resto = 0 And (Anno Mod 100 <> 0 Or Anno Mod 400 = 0) Then
         Bisestile = 1
     Else
         Bisestile = 0
@@ -225,7 +225,7 @@ Public Function Parser(ByVal Testo As String, ByVal Inizio As Integer, ByVal Fin
     Inizio_carattere = InStr(Inizio, Testo, Campo)
     If Inizio_carattere > 0 And Inizio_carattere < Fine Then
         Inizio_carattere = Inizio_carattere + Len(Campo)
-        Do While Mid(Testo, Inizio_carattere, 1) <> "<"
+        Do While Inizio_carattere <= Len(Testo) And Mid(Testo, Inizio_carattere, 1) <> "<"
             stringa = stringa & Mid(Testo, Inizio_carattere, 1)
             Inizio_carattere = Inizio_carattere + 1
         Loop
@@ -257,6 +257,7 @@ Sub CreazioneDatabase1(ByRef Testo As String)
         If Left(linea, 1) = "[" Then
             linea = Mid(linea, 2, InStr(linea, "]") - 6)
             nomefile = linea
+            If db IsNot Nothing Then db.Close()
             If Dir(Environ("SHDATI") & nomefile & ".MDB") > "" Then
                 db = wsp.OpenDatabase(Environ("SHDATI") & nomefile & ".MDB")
             Else
@@ -316,6 +317,7 @@ Sub CreazioneDatabase1(ByRef Testo As String)
         End With
     End If
 
+    db.Close()
     FileClose((nf))
     Exit Sub
 errore:
@@ -325,8 +327,12 @@ errore:
     ElseIf Err.Number = 3265 Then
         DAODBEngine_NewE_Return = 3265
         Resume Next
+    ElseIf Err.Number = 3191 Then
+        ' The field is already there: a database made before is only completed.
+        Resume Next
     End If
-    Resume Next
+    MsgBox(Err.Description, MsgBoxStyle.Critical, "Errore")
+    FileClose(nf)
 
 End Sub
 Public Function TagliaTesto(ByRef Testo As String, ByRef pos As Short) As String
@@ -337,6 +343,10 @@ Public Function TagliaTesto(ByRef Testo As String, ByRef pos As Short) As String
     PosTesto = 0
     For i = 1 To pos
         l = InStr(PosTesto + 1, Testo, ",")
+        If l = 0 Then
+            TagliaTesto = " "
+            Exit Function
+        End If
         TagliaTesto = Mid(Testo, PosTesto + 1, l - PosTesto - 1)
         PosTesto = l
     Next
@@ -350,13 +360,13 @@ Public Function SendPostRequest(ByVal url As String, ByVal data As String) As St
     httpWebRequest.ContentType = "text/xml"
     httpWebRequest.ContentLength = System.Text.Encoding.UTF8.GetByteCount(data)
 
-    Using streamWriter = New System.IO.StreamWriter(httpWebRequest.GetRequestStream)
-        streamWriter.Write(data)
-        streamWriter.Flush()
-        streamWriter.Close()
-    End Using
-
     Try
+        Using streamWriter = New System.IO.StreamWriter(httpWebRequest.GetRequestStream)
+            streamWriter.Write(data)
+            streamWriter.Flush()
+            streamWriter.Close()
+        End Using
+
         httpWebResponse = httpWebRequest.GetResponse()
 
         Using streamReader = New System.IO.StreamReader(httpWebResponse.GetResponseStream())

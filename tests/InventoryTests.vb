@@ -77,6 +77,14 @@ Public Class InventoryTests
     End Sub
 
     <Fact>
+    Public Sub AnUnreachableServiceGivesItsFailureAsTheAnswer()
+        Environment.SetEnvironmentVariable("TALTAVIO", "http://127.0.0.1:" & FreePort() & "/v1/")
+        ModifyInventory(Export(Day(Tomorrow) & ",DBL,Avail,3,"))
+        Assert.DoesNotContain("<status>", Window.TextBox2.Text)
+        Assert.Equal(Window.TextBox2.Text.Trim(), File.ReadAllText(Directory.GetFiles(ExportFolder, "PostDispoResponse_*.xml").Single()).Trim())
+    End Sub
+
+    <Fact>
     Public Sub APastExportSendsNoRoomAndAnUnknownCodeGoesOutAsZero()
         ModifyInventory(Export(Day(Date.Today.AddDays(-1)) & ",DBL,Avail,3,"))
         Assert.Contains("<rooms>  </rooms>", Window.TextBox1.Text)

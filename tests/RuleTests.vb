@@ -9,6 +9,11 @@ Public Class RuleTests
         File.WriteAllLines("IMPOSTAZIONI/1Parametri.txt", {"N,51,nome per camera,", "S,52,nome della prenotazione,", "N,53,altro,"})
         Assert.Equal("S", ParamGenerali("52"))
         Assert.Equal("N", ParamGenerali("51"))
+
+        ' A blank line is passed over, and an index the file lacks gives the default flag.
+        File.WriteAllLines("IMPOSTAZIONI/1Parametri.txt", {"N,51,nome per camera,", "", "S,52,nome della prenotazione,"})
+        Assert.Equal("S", ParamGenerali("52"))
+        Assert.Equal("N", ParamGenerali("60"))
     End Sub
 
     <Fact>
@@ -43,6 +48,10 @@ Public Class RuleTests
         Dim Xml As String = "<booking><name>Rossi</name><city>Roma</city></booking>"
         Assert.Equal("Rossi", Parser(Xml, 1, Len(Xml), "<name>"))
         Assert.Equal(" ", Parser(Xml, 1, 20, "<city>"))
+        ' A field that no tag closes runs to the end of the text.
+        Dim Unclosed As Threading.Tasks.Task(Of String) = Threading.Tasks.Task.Run(Function() Parser("<name>Rossi", 1, 20, "<name>"))
+        Assert.True(Unclosed.Wait(5000))
+        Assert.Equal("Rossi", Unclosed.Result)
         Assert.Equal("RoomCodeSH", TagliaTesto("Rooms,RoomCodeSH,10,6,", 2))
         Assert.Equal("6", TagliaTesto("Rooms,RoomCodeSH,10,6,", 4))
         Assert.Equal("WEB", CercaTipoColore("*WEB* arrivo tardi"))

@@ -22,6 +22,14 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub CreazioneDatabase1ShowsADatabaseItCannotMake()
+        File.WriteAllText("Prova.DBT", "[Prova.MDB]" & vbCrLf & "Tabella,Codice,4,0," & vbCrLf)
+        Environment.SetEnvironmentVariable("SHDATI", Folder & "/manca/")
+        Dim Messages As List(Of String) = Answering(Sub() CreazioneDatabase1("Prova"))
+        Assert.Contains("Prova.MDB", Messages.Single())
+    End Sub
+
+    <Fact>
     Public Sub NumPrenoCountsOnTheHotelRowAndGivesOneWithoutIt()
         MakeDatabases()
         Assert.Equal(1, NumPreno())

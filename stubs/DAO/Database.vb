@@ -150,10 +150,15 @@ Public Class TableDef
         Return New Field(Nothing, "[" & Name & "] " & Database.SqlType(Type, Size))
     End Function
 
-    ' On a table that exists the column is added at once; SQLite refuses a column appended twice.
+    ' On a table that exists the column is added at once; a column appended twice raises Jet's
+    ' error 3191, "Cannot define field more than once".
     Friend Sub AppendField(ByVal Obj As Field)
         If Created Then
-            Db.Query("ALTER TABLE [" & Name & "] ADD COLUMN " & Obj.Name)
+            Try
+                Db.Query("ALTER TABLE [" & Name & "] ADD COLUMN " & Obj.Name)
+            Catch Ex As SqliteException When Ex.Message.Contains("duplicate column")
+                Throw Database.JetError(3191, "Cannot define field more than once.")
+            End Try
         Else
             Pending.Add(Obj.Name)
         End If
