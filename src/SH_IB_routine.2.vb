@@ -97,6 +97,8 @@ Partial Module SH_IB_routine
                 ' Its stored rows are not changed.
                 MsgBox("Modificata prenotazione n. " & RS_Res.Fields("NumeroPrenotazione").Value & " (" & RS_Res.Fields("NomeCliente").Value & ")", MsgBoxStyle.Exclamation, "TaltaVio")
             End If
+            db.Close()
+            DBRoom.Close()
 
         Else
 
@@ -120,19 +122,19 @@ Partial Module SH_IB_routine
             RS_Res.Fields("Ditta").Value() = " "
             RS_Res.Fields("CodiceDitta").Value() = 0
 
-            RS_Res.Fields("Agenzia").Value() = Left(RSWbRes.Fields("Source").Value, 100)
+            RS_Res.Fields("Agenzia").Value() = Left(RSWbRes.Fields("Source").Value & "", 100)
 
             RS_Res.Fields("CodiceAgenzia").Value() = 0
-            RS_Res.Fields("Indirizzo").Value() = Left(RSWbRes.Fields("Address").Value, 100)
-            RS_Res.Fields("CAP").Value() = Left(RSWbRes.Fields("PostalCode").Value, 10)
-            RS_Res.Fields("Località").Value() = Left(RSWbRes.Fields("City").Value, 100)
+            RS_Res.Fields("Indirizzo").Value() = Left(RSWbRes.Fields("Address").Value & "", 100)
+            RS_Res.Fields("CAP").Value() = Left(RSWbRes.Fields("PostalCode").Value & "", 10)
+            RS_Res.Fields("Località").Value() = Left(RSWbRes.Fields("City").Value & "", 100)
             RS_Res.Fields("Provincia").Value() = " "
 
-            RS_Res.Fields("Telefono").Value() = Left(RSWbRes.Fields("Phone").Value, 20)
+            RS_Res.Fields("Telefono").Value() = Left(RSWbRes.Fields("Phone").Value & "", 20)
 
             RS_Res.Fields("Telefono2").Value() = " "
 
-            RS_Res.Fields("EMail").Value() = Left(RSWbRes.Fields("EMail").Value, 50)
+            RS_Res.Fields("EMail").Value() = Left(RSWbRes.Fields("EMail").Value & "", 50)
 
             RS_Res.Fields("CartaCredito").Value() = " "
             RS_Res.Fields("Calendario").Value() = " "
@@ -161,9 +163,9 @@ Partial Module SH_IB_routine
             RS_Res.Fields("NVoucher").Value() = Left(RSWbRes.Fields("BookingNumber").Value, 20)
 
             RS_Res.Fields("Preventivo").Value() = 0
-            RS_Res.Fields("Stato").Value() = Left(RSWbRes.Fields("Country").Value, 6)
+            RS_Res.Fields("Stato").Value() = Left(RSWbRes.Fields("Country").Value & "", 6)
 
-            RS_Res.Fields("Nazione").Value() = Left(RSWbRes.Fields("Country").Value, 6)
+            RS_Res.Fields("Nazione").Value() = Left(RSWbRes.Fields("Country").Value & "", 6)
 
             RS_Res.Fields("OffertaS").Value() = " "
             RS_Res.Fields("TipoCliente").Value() = "WEB"
@@ -315,6 +317,7 @@ Partial Module SH_IB_routine
                 FileClose(NF)
             Next
         End If
+        DBArr.Close()
 
     End Sub
 

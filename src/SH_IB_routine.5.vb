@@ -30,6 +30,7 @@ Partial Module SH_IB_routine
         Dim AllotTP As String = 0
         Dim TpLTC As String, TpLTC1 As String, TpLTC2 As String, TpLTI1 As String, TpLTI2 As String
         Dim CamereP As Integer
+        Dim CamereAll As Integer
         Dim Tipo_col As String
         Dim CoppiaAMC As String
         Dim CoppiaAMT As Long
@@ -175,11 +176,11 @@ Partial Module SH_IB_routine
                             ' shows the booking number and stops the whole routine.
                             If ControllaData(Mid$(InizArrivo, 7, 2) & "/" & Mid$(InizArrivo, 5, 2) & "/" & Mid$(InizArrivo, 1, 4)) = 0 Or ControllaData(Mid$(FineArrivo, 7, 2) & "/" & Mid$(FineArrivo, 5, 2) & "/" & Mid$(FineArrivo, 1, 4)) = 0 Then
                                 IntApp = MsgBox("Errore riscontrato nella Prenotazione n. " & TbCameraP.Fields("NumeroPrenotazione").Value, , "Errore")
-                                Exit Sub
+                                GoTo Chiusura
                             End If
                             If ControllaDate(Mid$(InizArrivo, 7, 2) & "/" & Mid$(InizArrivo, 5, 2) & "/" & Mid$(InizArrivo, 1, 4), Mid$(FineArrivo, 7, 2) & "/" & Mid$(FineArrivo, 5, 2) & "/" & Mid$(FineArrivo, 1, 4)) = 0 Then
                                 IntApp = MsgBox("Errore riscontrato nella Prenotazione n. " & TbCameraP.Fields("NumeroPrenotazione").Value, , "Errore")
-                                Exit Sub
+                                GoTo Chiusura
                             End If
                             InizioGG = CInt(Right$(InizArrivo, 2))
                             InizioMM = CInt(Mid$(InizArrivo, 5, 2))
@@ -253,11 +254,6 @@ Partial Module SH_IB_routine
                                         End If
                                         InizioClie = InizioClie + 3
                                         If InizioClie > Len(TmpCliente) Then
-                                            If Not TbClientiP.NoMatch Then
-                                                TmpCliente = " " & Trim$(TbClientiP.Fields("NomeCliente").Value)
-                                            Else
-                                                TmpCliente = " " & Trim$(TbSchedaP.Fields("NomeCliente").Value)
-                                            End If
                                             InizioClie = 1
                                         End If
                                     Next
@@ -265,6 +261,7 @@ Partial Module SH_IB_routine
                                     ' for this room.
                                     InizioGG = FineGG
                                 Else
+                                    GiorniMese(2) = 28 + Bisestile(InizioAA)
                                     For Punt = InizioGG To GiorniMese(InizioMM)
                                         If FlagCA = "0" Then
                                             LTA = Left$(LTA, Punt - 1) & " " & Right$(LTA, 31 - Punt)
@@ -283,7 +280,6 @@ Partial Module SH_IB_routine
                                         End If
                                         InizioClie = InizioClie + 3
                                         If InizioClie > Len(TmpCliente) Then
-                                            TmpCliente = "  " & Trim$(TbSchedaP.Fields("NomeCliente").Value)
                                             InizioClie = 1
                                         End If
                                     Next
@@ -344,13 +340,13 @@ Partial Module SH_IB_routine
                             ' with whatever dates were read.
                             If TmpCliente1 <> "R" Then
                                 IntApp = MsgBox("Errore riscontrato nella Prenotazione n. " & TbCameraP.Fields("NumeroPrenotazione").Value, , "Errore")
-                                Exit Sub
+                                GoTo Chiusura
                             End If
                         End If
                         If ControllaDate(Mid$(InizArrivo, 7, 2) & "/" & Mid$(InizArrivo, 5, 2) & "/" & Mid$(InizArrivo, 1, 4), Mid$(FineArrivo, 7, 2) & "/" & Mid$(FineArrivo, 5, 2) & "/" & Mid$(FineArrivo, 1, 4)) = 0 Then
                             If TmpCliente1 <> "R" Then
                                 IntApp = MsgBox("Errore riscontrato nella Prenotazione n. " & TbCameraP.Fields("NumeroPrenotazione").Value, , "Errore")
-                                Exit Sub
+                                GoTo Chiusura
                             End If
                         End If
                         InizioGG = Val(Right$(InizArrivo, 2))
@@ -409,6 +405,8 @@ Partial Module SH_IB_routine
                             If Trim$(TipoPren) <> Trim$(TmpSaveLtcliente) Then
                                 TbMon.FindFirst("NumeroHotel = " & AMTPren & " and AMT = '" & ChiaveTP_DispTp & Replace(TmpSaveLtcliente, "'", "''") & "'")
                                 If TbMon.NoMatch Then
+                                    TbTipiCam.FindFirst("NumeroHotel = " & AMTPren & " and Sigla = '" & Replace(Trim$(TmpSaveLtcliente), "'", "''") & "'")
+                                    CamereAll = TbTipiCam.Fields("Quantita").Value
                                     TbMon.AddNew()
                                     TbMon.Fields("NumeroHotel").Value = AMTPren
                                     TbMon.Fields("AMT").Value = ChiaveTP_DispTp & TmpSaveLtcliente
@@ -419,7 +417,7 @@ Partial Module SH_IB_routine
                                     OpzionateTP = Space$(155)
                                     AllotTP = Space$(155)
                                     For Punt = 1 To 31
-                                        LibereTp = Left$(LibereTp, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(CamereP)))) & Trim$(Str$(CamereP)) & Right$(LibereTp, (31 - Punt) * 5)
+                                        LibereTp = Left$(LibereTp, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(CamereAll)))) & Trim$(Str$(CamereAll)) & Right$(LibereTp, (31 - Punt) * 5)
                                         OccupateTp = Left$(OccupateTp, (Punt - 1) * 5) & "    0" & Right$(OccupateTp, (31 - Punt) * 5)
                                         ConfermateTP = Left$(ConfermateTP, (Punt - 1) * 5) & "    0" & Right$(ConfermateTP, (31 - Punt) * 5)
                                         OpzionateTP = Left$(OpzionateTP, (Punt - 1) * 5) & "    0" & Right$(OpzionateTP, (31 - Punt) * 5)
@@ -784,6 +782,7 @@ Partial Module SH_IB_routine
                     End While
                 End If
                 ' These databases are opened only in the "P" branch, so they are closed inside it.
+Chiusura:
                 DbDitte.Close()
                 DbSchedaP.Close()
                 DbCameraP.Close()

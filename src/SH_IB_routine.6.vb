@@ -6,7 +6,7 @@ Partial Module SH_IB_routine
     ''' availability databases. In the planner, FlagCA = 0 blanks the booking's days and any other
     ''' value writes them. In the counts, FlagCA = 1 takes rooms out of the free count and adds them
     ''' to the status count, and any other value reverses that. A date error shows a message and
-    ''' leaves at once, so rooms handled before it stay updated.
+    ''' leaves at once, closing the databases, so rooms handled before it stay updated.
     ''' </summary>
     Public Sub AggDispoMon(ByVal PC As String, ByVal Codice As Long, ByVal FlagCA As Integer)
 
@@ -32,6 +32,7 @@ Partial Module SH_IB_routine
         Dim mmfin As Integer
         Dim anno5 As Integer
         Dim QuantitaTipo As Integer
+        Dim QuantitaCambio As Integer
         Dim NumSHAppog As Integer
         Dim SerieAA As String
         Dim mm As Integer
@@ -252,12 +253,12 @@ Partial Module SH_IB_routine
                         Data2 = RsCamere.Fields("DataPartenza").Value
                         If ControllaData(Mid(Data1, 7, 2) & "/" & Mid(Data1, 5, 2) & "/" & Mid(Data1, 1, 4)) = 0 Or ControllaData(Mid(Data2, 7, 2) & "/" & Mid(Data2, 5, 2) & "/" & Mid(Data2, 1, 4)) = 0 Then
                             IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
-                            Exit Sub
+                            GoTo Chiusura
                         End If
 
                         If ControllaDate(Mid(Data1, 7, 2) & "/" & Mid(Data1, 5, 2) & "/" & Mid(Data1, 1, 4), Mid(Data2, 7, 2) & "/" & Mid(Data2, 5, 2) & "/" & Mid(Data2, 1, 4)) = 0 Then
                             IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
-                            Exit Sub
+                            GoTo Chiusura
                         End If
 
                         ' The day comes from the last two characters; e.g. "20240315" gives aa 15,
@@ -339,16 +340,12 @@ Partial Module SH_IB_routine
                                     ' When the name runs out, it starts again from its first
                                     ' character on the next day.
                                     If spostamento > Len(NomeComp) Then
-                                        If RsListaC.NoMatch = False And ParamGenerali(52) = "N" Then
-                                            NomeComp = " " & RsListaC.Fields("NomeCliente").Value.ToString.Trim
-                                        Else
-                                            NomeComp = " " & RsScheda.Fields("NomeCliente").Value.ToString.Trim
-                                        End If
                                         spostamento = 1
                                     End If
                                 Next i
                                 aa = si
                             Else
+                                GiorniMese(2) = 28 + Bisestile(anno)
                                 For i = Val(aa) To GiorniMese(Val(mm))
                                     If FlagCA = "0" Then
                                         Uso = Left(Uso, i - 1) & " " & Microsoft.VisualBasic.Right(Uso, 31 - i)
@@ -367,7 +364,6 @@ Partial Module SH_IB_routine
                                     End If
                                     spostamento = spostamento + 3
                                     If spostamento > Len(NomeComp) Then
-                                        NomeComp = "  " & RsScheda.Fields("NomeCliente").Value.ToString.Trim
                                         spostamento = 1
                                     End If
                                 Next i
@@ -432,14 +428,14 @@ Partial Module SH_IB_routine
                     If ControllaData(Mid(Data1, 7, 2) & "/" & Mid(Data1, 5, 2) & "/" & Mid(Data1, 1, 4)) = 0 Or ControllaData(Mid(Data2, 7, 2) & "/" & Mid(Data2, 5, 2) & "/" & Mid(Data2, 1, 4)) = 0 Then
                         If strTipoPren <> "R" Then
                             IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
-                            Exit Sub
+                            GoTo Chiusura
                         End If
                     End If
 
                     If ControllaDate(Mid(Data1, 7, 2) & "/" & Mid(Data1, 5, 2) & "/" & Mid(Data1, 1, 4), Mid(Data2, 7, 2) & "/" & Mid(Data2, 5, 2) & "/" & Mid(Data2, 1, 4)) = 0 Then
                         If strTipoPren <> "R" Then
                             IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
-                            Exit Sub
+                            GoTo Chiusura
                         End If
                     End If
 
@@ -495,9 +491,11 @@ Partial Module SH_IB_routine
                             RsDispTipi.FindFirst("NumeroHotel = " & NumSHAppog & " and AMT = '" & SerieAA & TipoCameraCambio & "'")
                             If RsDispTipi.NoMatch = True Then
                                 ' A missing month row starts with every day's free count at
-                                ' QuantitaTipo and all other counts at 0, each as five
-                                ' right-aligned characters. After Update the record is not
+                                ' the allotment type's total and all other counts at 0, each as
+                                ' five right-aligned characters. After Update the record is not
                                 ' current, so it is found again before the write-back.
+                                RsTipiCam.FindFirst("NumeroHotel = " & NumSHAppog & " and Sigla = '" & Replace(TipoCameraCambio, "'", "''") & "'")
+                                QuantitaCambio = RsTipiCam.Fields("Quantita").Value
                                 RsDispTipi.AddNew()
                                 RsDispTipi.Fields("NumeroHotel").Value = NumSHAppog
                                 RsDispTipi.Fields("AMT").Value = SerieAA & TipoCameraCambio
@@ -507,7 +505,7 @@ Partial Module SH_IB_routine
                                 Opzionate = Space(155)
                                 AmtDisp = Space(155)
                                 For i = 1 To 31
-                                    Libere = Left(Libere, (i - 1) * 5) & Space(5 - Len(QuantitaTipo.ToString.Trim)) & QuantitaTipo.ToString.Trim & Microsoft.VisualBasic.Right(Libere, (31 - i) * 5)
+                                    Libere = Left(Libere, (i - 1) * 5) & Space(5 - Len(QuantitaCambio.ToString.Trim)) & QuantitaCambio.ToString.Trim & Microsoft.VisualBasic.Right(Libere, (31 - i) * 5)
                                     Occupate = Left(Occupate, (i - 1) * 5) & "    0" & Microsoft.VisualBasic.Right(Occupate, (31 - i) * 5)
                                     Confermate = Left(Confermate, (i - 1) * 5) & "    0" & Microsoft.VisualBasic.Right(Confermate, (31 - i) * 5)
                                     Opzionate = Left(Opzionate, (i - 1) * 5) & "    0" & Microsoft.VisualBasic.Right(Opzionate, (31 - i) * 5)
@@ -881,7 +879,8 @@ Partial Module SH_IB_routine
             End If
 
             ' The booking, colour and allotment databases are opened only for PC = "P", so they
-            ' are closed only here.
+            ' are closed only here, a date error included.
+Chiusura:
             DBAlt.Close()
             DbScheda.Close()
             DbCamere.Close()

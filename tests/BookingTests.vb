@@ -119,6 +119,22 @@ Public Class BookingTests
         Assert.True(File.Exists("T0"))
     End Sub
 
+    <Fact>
+    Public Sub RegistraPrenoTakesAWebBookingWithoutAddressPhoneCityOrCountry()
+        WebBooking()
+        Dim Web As Recordset = Open("Web", "Reservations")
+        Web.Edit()
+        For Each Name As String In {"Address", "Phone", "City", "Country"}
+            Web.Fields(Name).Value = DBNull.Value
+        Next
+        Web.Update()
+
+        Assert.Equal({"Numero assegnato alla prenotazione : 42"}, Import())
+        Dim Res As Recordset = Found("Scheda_Prenotazione", "Scheda_Prenotazione", "NVoucher = 'W1'")
+        Assert.Equal("", Res.Fields("Indirizzo").Value)
+        Assert.Equal("", Res.Fields("Nazione").Value)
+    End Sub
+
     ' A booking of the hotel's own, as the program's booking screens write it.
     Private Shared Sub Booking(ByVal Number As Integer, ByVal Type As String, ByVal Arrival As String, ByVal Departure As String)
         Add("Scheda_Prenotazione", "Scheda_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Number, "TipoPrenotazione", Type,
@@ -141,6 +157,18 @@ Public Class BookingTests
         Assert.Equal(String.Concat(Enumerable.Repeat("    4", 31)), Counts.Fields("Libere").Value)
         Assert.Equal(String.Concat(Enumerable.Repeat("    0", 31)), Counts.Fields("Opzionate").Value)
         Assert.Equal(Space(31), Found("Disponibilita", "Monitor", "AMC = '202703301'").Fields("Uso").Value)
+    End Sub
+
+    <Fact>
+    Public Sub AggDispoMonCountsAnAllotmentTypeFromItsOwnTotalAndALeapDayAcrossTheYear()
+        Booking(79, "D", "20270310", "20270312")
+        Add("RifAllot_Prenotazione", "RifAllot_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", 79, "NumeroCamera", "301", "TipoCameraAll", "SGL")
+        AggDispoMon("P", 79, 1)
+        Assert.Equal("    3", DayOf("Disponibilita", "DisponibilitàTipi", "AMT = '202703SGL'", "Libere", 1))
+
+        Booking(80, "C", "20280227", "20290102")
+        AggDispoMon("P", 80, 1)
+        Assert.Equal("C", DayOf("Disponibilita", "Monitor", "AMC = '202802301'", "Uso", 29, 1))
     End Sub
 
     <Fact>
