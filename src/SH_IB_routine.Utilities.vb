@@ -36,14 +36,11 @@ Public Function ControllaData(ByVal DataRif As String) As Integer
     Dim Giorno As Integer
     Dim Mese As Integer
     Dim Anno As Integer
-    Dim ppppp As String
-    ppppp = DataRif.Trim
-    If Len(ppppp) <> 10 Then
+    DataRif = DataRif.Trim
+    If Len(DataRif) <> 10 Then
         ControllaData = 0
         Exit Function
     End If
-    ppppp = Left(ppppp, 10)
-    DataRif = ppppp
     Giorno = Val(Left(DataRif, 2))
     Mese = Val(Mid(DataRif, 4, 2))
     Anno = Val(Right(DataRif, 4))
@@ -245,7 +242,7 @@ Sub CreazioneDatabase1(ByRef Testo As String)
     Dim TabDefLetta As String
     Dim pos As Short
 
-    Dim DAODBEngine_NewE_Return As Integer
+    Dim CodiceErrore As Integer
 
     wsp = DAODBEngine_definst.Workspaces(0)
     nf = FreeFile()
@@ -253,7 +250,7 @@ Sub CreazioneDatabase1(ByRef Testo As String)
 
     linea = LineInput(nf)
     Do While Not EOF(nf)
-        DAODBEngine_NewE_Return = 0
+        CodiceErrore = 0
         If Left(linea, 1) = "[" Then
             linea = Mid(linea, 2, InStr(linea, "]") - 6)
             nomefile = linea
@@ -271,7 +268,7 @@ Sub CreazioneDatabase1(ByRef Testo As String)
         TabDefLetta = TagliaTesto(linea, pos)
         tab = db.TableDefs(TabDefLetta)
 
-        If DAODBEngine_NewE_Return = 3265 Then
+        If CodiceErrore = 3265 Then
             tab = db.CreateTableDef(TabDefLetta)
             With tab
 
@@ -293,12 +290,12 @@ Sub CreazioneDatabase1(ByRef Testo As String)
         linea = LineInput(nf)
     Loop
 
-    DAODBEngine_NewE_Return = 0
+    CodiceErrore = 0
     pos = 1
     TabDefLetta = TagliaTesto(linea, pos)
     tab = db.TableDefs(TabDefLetta)
 
-    If DAODBEngine_NewE_Return = 3265 Then
+    If CodiceErrore = 3265 Then
         tab = db.CreateTableDef(TabDefLetta)
         With tab
 
@@ -318,14 +315,14 @@ Sub CreazioneDatabase1(ByRef Testo As String)
     End If
 
     db.Close()
-    FileClose((nf))
+    FileClose(nf)
     Exit Sub
 errore:
     If Err.Number = 91 Then
-        DAODBEngine_NewE_Return = 91
+        CodiceErrore = 91
         Resume Next
     ElseIf Err.Number = 3265 Then
-        DAODBEngine_NewE_Return = 3265
+        CodiceErrore = 3265
         Resume Next
     ElseIf Err.Number = 3191 Then
         ' The field is already there: a database made before is only completed.
@@ -370,15 +367,11 @@ Public Function SendPostRequest(ByVal url As String, ByVal data As String) As St
         httpWebResponse = httpWebRequest.GetResponse()
 
         Using streamReader = New System.IO.StreamReader(httpWebResponse.GetResponseStream())
-            Dim result As String = streamReader.ReadToEnd()
-
-            Return result
+            Return streamReader.ReadToEnd()
         End Using
 
     Catch ex As Exception
-        Dim messaggio_ricevuto As String
-        messaggio_ricevuto = ex.Message()
-        Return messaggio_ricevuto
+        Return ex.Message
     End Try
 
 End Function
@@ -393,13 +386,10 @@ Public Function SendGetRequest(ByVal url As String, ByVal ut As String, ByVal pw
     Try
         httpWebResponse = httpWebRequest.GetResponse()
         Using streamReader = New System.IO.StreamReader(httpWebResponse.GetResponseStream())
-            Dim result As String = streamReader.ReadToEnd()
-            Return result
+            Return streamReader.ReadToEnd()
         End Using
     Catch ex As Exception
-        Dim messaggio_ricevuto As String
-        messaggio_ricevuto = ex.Message()
-        Return messaggio_ricevuto
+        Return ex.Message
     End Try
 End Function
 End Module
