@@ -24,9 +24,8 @@ Partial Module SH_IB_routine
         If Dir("OraArrivoStd.txt") > "" Then
             NF = FreeFile()
             FileOpen(NF, "OraArrivoStd.txt", OpenMode.Input)
-            Data = LineInput(NF)
+            OraArrivo = LineInput(NF)
             FileClose(NF)
-            OraArrivo = Data
         Else
             OraArrivo = "20"
         End If

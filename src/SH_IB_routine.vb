@@ -33,7 +33,7 @@ Partial Module SH_IB_routine
     ''' </summary>
     Public Function CameraDisponibile(ByVal RCode As String, ByVal Data1 As String, ByVal Data2 As String) As String
         Dim s As String
-        Dim RoomCode As Integer = 1
+        Dim RoomLevel As Integer = 1
         Dim RoomFine As Integer = 0
 
         ListaCam = ","
@@ -56,7 +56,7 @@ Partial Module SH_IB_routine
         If rmP.NoMatch = False Then
             ' Levels are tried as 1, 2, 3 and so on until one is missing for this RoomCode.
             While RoomFine = 0
-                rmL.FindFirst("RoomCode = " & rmP.Fields("RoomCode").Value & " and RoomLevel = " & RoomCode)
+                rmL.FindFirst("RoomCode = " & rmP.Fields("RoomCode").Value & " and RoomLevel = " & RoomLevel)
 
                 If rmL.NoMatch = False Then
 
@@ -85,7 +85,7 @@ Partial Module SH_IB_routine
 
                     Loop
 
-                    RoomCode = RoomCode + 1
+                    RoomLevel = RoomLevel + 1
                 Else
                     RoomFine = 1
                 End If
