@@ -28,12 +28,12 @@ Partial Module SH_IB_routine
         Dim RsTAllot As DAO.Recordset
         Dim RsDispTipi As DAO.Recordset
         Dim RsDispTipiCamPre As DAO.Recordset
-        Dim aa, i, si, sp, aa5, aa6, si5, si6 As Integer
+        Dim aa, i, si, sp, aaInizio, mmInizio, si5, si6 As Integer
         Dim mmfin As Integer
-        Dim anno5 As Integer
+        Dim annoInizio As Integer
         Dim QuantitaTipo As Integer
         Dim QuantitaCambio As Integer
-        Dim NumSHAppog As Integer
+        Dim NumeroHotel As Integer
         Dim SerieAA As String
         Dim mm As Integer
         Dim TipoCamTmp As String
@@ -46,7 +46,7 @@ Partial Module SH_IB_routine
         Dim AmtDisp As String = ""
         Dim strTipoPren As String
 
-        Dim RifColore As String
+        Dim DataGiorno As String
         Dim RifTipoColore As String
         Dim StringaApp As String = ""
         Dim StringaApp2 As String = ""
@@ -318,7 +318,7 @@ Partial Module SH_IB_routine
                                 ' characters per day. Keeping the first (i-1)*w and the last
                                 ' (31-i)*w characters replaces just that day. E.g. day 3 in
                                 ' Codice: 10 + 5 + 140 = 155.
-                                For i = Val(aa) To Val(si) - 1
+                                For i = aa To si - 1
                                     If FlagCA = 0 Then
                                         Uso = Left(Uso, i - 1) & " " & Microsoft.VisualBasic.Right(Uso, 31 - i)
                                         Codici = Left(Codici, (i - 1) * 5) & "00000" & Microsoft.VisualBasic.Right(Codici, (31 - i) * 5)
@@ -346,8 +346,8 @@ Partial Module SH_IB_routine
                                 aa = si
                             Else
                                 GiorniMese(2) = 28 + Bisestile(anno)
-                                For i = Val(aa) To GiorniMese(Val(mm))
-                                    If FlagCA = "0" Then
+                                For i = aa To GiorniMese(mm)
+                                    If FlagCA = 0 Then
                                         Uso = Left(Uso, i - 1) & " " & Microsoft.VisualBasic.Right(Uso, 31 - i)
                                         Codici = Left(Codici, (i - 1) * 5) & "00000" & Microsoft.VisualBasic.Right(Codici, (31 - i) * 5)
                                         Nomi = Left(Nomi, (i - 1) * 3) & "   " & Microsoft.VisualBasic.Right(Nomi, (31 - i) * 3)
@@ -367,13 +367,12 @@ Partial Module SH_IB_routine
                                         spostamento = 1
                                     End If
                                 Next i
-                                aa = "01"
-                                mm = Trim(Str(Val(mm) + 1))
-                                If Val(mm) > 12 Then
-                                    mm = "01"
-                                    anno = Val(anno.ToString.Trim) + 1
+                                aa = 1
+                                mm = mm + 1
+                                If mm > 12 Then
+                                    mm = 1
+                                    anno = anno + 1
                                 End If
-                                If Len(mm) < 2 Then mm = "0" & mm
                             End If
                             RsMonitor.Fields("Uso").Value = Uso
                             RsMonitor.Fields("Codice").Value = Codici
@@ -407,7 +406,7 @@ Partial Module SH_IB_routine
                     ' RifAllot row names another type. In that case the allotment count moves on
                     ' that type's row.
                     TipoCameraCambio = RsCamere.Fields("TipoCamera").Value
-                    NumSHAppog = RsCamere.Fields("NumeroHotel").Value
+                    NumeroHotel = RsCamere.Fields("NumeroHotel").Value
                     'per controllo da disponibilità prima di entrata definitiva nell'occupazione !!!!!
                     If RsCamere.Fields("TipoPrenotazione").Value = "D" Then
                         RsRifAll.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsCamere.Fields("NumeroPrenotazione").Value & " and NumeroCamera = '" & RsCamere.Fields("NumeroCamera").Value.ToString.Trim & "'")
@@ -465,10 +464,10 @@ Partial Module SH_IB_routine
                         si = GiorniMese(mmfin)
                     End If
 
-                    aa5 = aa
-                    aa6 = mm
-                    anno5 = anno
-                    RsTipiCam.FindFirst("NumeroHotel = " & NumSHAppog & " and Sigla = '" & RsCamere.Fields("TipoCamera").Value.ToString.Trim & "'")
+                    aaInizio = aa
+                    mmInizio = mm
+                    annoInizio = anno
+                    RsTipiCam.FindFirst("NumeroHotel = " & NumeroHotel & " and Sigla = '" & RsCamere.Fields("TipoCamera").Value.ToString.Trim & "'")
                     TipoCamTmp = RsCamere.Fields("TipoCamera").Value.ToString.Trim
                     ' Rooms booked of this type form the per-day amount for every type except R,
                     ' which reads its amounts per day from Riserva.
@@ -488,16 +487,16 @@ Partial Module SH_IB_routine
                         ' Otherwise the allotment count is kept in StringaApp4 of the booked
                         ' type's row.
                         If TipoCamTmp.Trim <> TipoCameraCambio.Trim Then
-                            RsDispTipi.FindFirst("NumeroHotel = " & NumSHAppog & " and AMT = '" & SerieAA & TipoCameraCambio & "'")
+                            RsDispTipi.FindFirst("NumeroHotel = " & NumeroHotel & " and AMT = '" & SerieAA & TipoCameraCambio & "'")
                             If RsDispTipi.NoMatch = True Then
                                 ' A missing month row starts with every day's free count at
                                 ' the allotment type's total and all other counts at 0, each as
                                 ' five right-aligned characters. After Update the record is not
                                 ' current, so it is found again before the write-back.
-                                RsTipiCam.FindFirst("NumeroHotel = " & NumSHAppog & " and Sigla = '" & Replace(TipoCameraCambio, "'", "''") & "'")
+                                RsTipiCam.FindFirst("NumeroHotel = " & NumeroHotel & " and Sigla = '" & Replace(TipoCameraCambio, "'", "''") & "'")
                                 QuantitaCambio = RsTipiCam.Fields("Quantita").Value
                                 RsDispTipi.AddNew()
-                                RsDispTipi.Fields("NumeroHotel").Value = NumSHAppog
+                                RsDispTipi.Fields("NumeroHotel").Value = NumeroHotel
                                 RsDispTipi.Fields("AMT").Value = SerieAA & TipoCameraCambio
                                 Libere = Space(155)
                                 Confermate = Space(155)
@@ -526,14 +525,14 @@ Partial Module SH_IB_routine
                             End If
                         End If
                         'DispoMaese Camere prenotate
-                        RsDispTipiCamPre.FindFirst("NumeroHotel = " & NumSHAppog & " and AMT = '" & SerieAA & TipoCamTmp & "'")
+                        RsDispTipiCamPre.FindFirst("NumeroHotel = " & NumeroHotel & " and AMT = '" & SerieAA & TipoCamTmp & "'")
                         ' Buffers for the booked type's row: StringaApp is Libere, StringaApp6 is
                         ' Occupate, StringaApp2 is Confermate, StringaApp7 is Opzionate and
                         ' StringaApp4 is Allotment. The colour key StringaApp6 held is no longer
                         ' needed.
                         If RsDispTipiCamPre.NoMatch = True Then
                             RsDispTipiCamPre.AddNew()
-                            RsDispTipiCamPre.Fields("NumeroHotel").Value = NumSHAppog
+                            RsDispTipiCamPre.Fields("NumeroHotel").Value = NumeroHotel
                             RsDispTipiCamPre.Fields("AMT").Value = SerieAA & TipoCamTmp
                             StringaApp = Space(155)
                             StringaApp2 = Space(155)
@@ -565,18 +564,18 @@ Partial Module SH_IB_routine
                             ' In the last month, days aa to si are counted inclusive; setting aa =
                             ' si + 1 afterwards ends the loop.
                             For i = aa To si
-                                ' RifColore is the day as yyyymmdd, the form used by
+                                ' DataGiorno is the day as yyyymmdd, the form used by
                                 ' DataAllotments.
-                                RifColore = anno
+                                DataGiorno = anno
                                 If mm < 10 Then
-                                    RifColore = RifColore & "0" & mm.ToString.Trim
+                                    DataGiorno = DataGiorno & "0" & mm.ToString.Trim
                                 Else
-                                    RifColore = RifColore & mm.ToString.Trim
+                                    DataGiorno = DataGiorno & mm.ToString.Trim
                                 End If
                                 If i < 10 Then
-                                    RifColore = RifColore & "0" & i.ToString.Trim
+                                    DataGiorno = DataGiorno & "0" & i.ToString.Trim
                                 Else
-                                    RifColore = RifColore & i.ToString.Trim
+                                    DataGiorno = DataGiorno & i.ToString.Trim
                                 End If
                                 'OCCORRE RIVERIFICARE LE CAMERE CHE ERANO STATE PRENOTATE E NON SOLO SOST LA SCIA
                                 'ORA SE CAMERA PRENOTATA PRENDI PRENOTATE AGG ALTRIMENTI PRENDI SOLO QUELLE PRENOTATE
@@ -585,7 +584,7 @@ Partial Module SH_IB_routine
                                     ' value becomes 0) and the total from this booking's Riserva
                                     ' row for the room type. If a day has no row, the previous
                                     ' values of si5 and si6 are kept.
-                                    RsTAllot.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & RifColore & "' and TipoCamere = '" & TipoCamTmp & "'")
+                                    RsTAllot.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & DataGiorno & "' and TipoCamere = '" & TipoCamTmp & "'")
                                     If RsTAllot.NoMatch = False Then
                                         si5 = IIf(RsTAllot.Fields("CamereNonUtilizzate").Value > 0, RsTAllot.Fields("CamereNonUtilizzate").Value, 0)
                                         si6 = RsTAllot.Fields("TotaleCamere").Value
@@ -619,7 +618,7 @@ Partial Module SH_IB_routine
                                 ' or has no Riserva row. While the day is live, the allotment
                                 ' count further down is lowered instead.
                                 If strTipoPren = "D" Then
-                                    RsTOccupaz.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("CodiceAllotment").Value & " and DataAllotments = '" & RifColore & "'")
+                                    RsTOccupaz.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("CodiceAllotment").Value & " and DataAllotments = '" & DataGiorno & "'")
                                     If RsTOccupaz.NoMatch = False Then
                                         If RsTOccupaz.Fields("Scaduto").Value = "S" Then
                                             If FlagCA = 1 Then
@@ -673,7 +672,7 @@ Partial Module SH_IB_routine
                                     Else
                                         sp = Val(Mid(StringaApp4, 1 + (i - 1) * 5, 5))
                                     End If
-                                    RsTOccupaz.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("CodiceAllotment").Value & " and DataAllotments = '" & RifColore & "'")
+                                    RsTOccupaz.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("CodiceAllotment").Value & " and DataAllotments = '" & DataGiorno & "'")
                                     If RsTOccupaz.NoMatch = False Then
                                         If RsTOccupaz.Fields("Scaduto").Value <> "S" Then
                                             If FlagCA = 1 Then
@@ -722,22 +721,22 @@ Partial Module SH_IB_routine
                                 GiorniMese(2) = 28
                             End If
                             For i = aa To GiorniMese(mm)
-                                RifColore = anno
+                                DataGiorno = anno
                                 If mm < 10 Then
-                                    RifColore = RifColore & "0" & mm.ToString.Trim
+                                    DataGiorno = DataGiorno & "0" & mm.ToString.Trim
                                 Else
-                                    RifColore = RifColore & mm.ToString.Trim
+                                    DataGiorno = DataGiorno & mm.ToString.Trim
                                 End If
                                 If i < 10 Then
-                                    RifColore = RifColore & "0" & i.ToString.Trim
+                                    DataGiorno = DataGiorno & "0" & i.ToString.Trim
                                 Else
-                                    RifColore = RifColore & i.ToString.Trim
+                                    DataGiorno = DataGiorno & i.ToString.Trim
                                 End If
                                 'OCCORRE RIVERIFICARE LE CAMERE CHE ERANO STATE PRENOTATE E NON SOLO SOST LA SCIA
 
                                 'ORA SE CAMERA PRENOTATA PRENDI PRENOTATE AGG ALTRIMENTI PRENDI SOLO QUELLE PRENOTATE
                                 If strTipoPren = "R" Then
-                                    RsTAllot.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & RifColore & "' and TipoCamere = '" & TipoCamTmp & "'")
+                                    RsTAllot.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & DataGiorno & "' and TipoCamere = '" & TipoCamTmp & "'")
                                     If RsTAllot.NoMatch = False Then
                                         si5 = IIf(RsTAllot.Fields("CamereNonUtilizzate").Value > 0, RsTAllot.Fields("CamereNonUtilizzate").Value, 0)
                                         si6 = RsTAllot.Fields("TotaleCamere").Value
@@ -762,7 +761,7 @@ Partial Module SH_IB_routine
                                 End If
 
                                 If strTipoPren = "D" Then
-                                    RsTOccupaz.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("CodiceAllotment").Value & " and DataAllotments = '" & RifColore & "'")
+                                    RsTOccupaz.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("CodiceAllotment").Value & " and DataAllotments = '" & DataGiorno & "'")
                                     If RsTOccupaz.NoMatch = False Then
                                         If RsTOccupaz.Fields("Scaduto").Value = "S" Then
                                             If FlagCA = 1 Then
@@ -805,7 +804,7 @@ Partial Module SH_IB_routine
                                         sp = Val(Mid(StringaApp4, 1 + (i - 1) * 5, 5))
                                     End If
 
-                                    RsTOccupaz.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("CodiceAllotment").Value & " and DataAllotments = '" & RifColore & "'")
+                                    RsTOccupaz.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RsScheda.Fields("CodiceAllotment").Value & " and DataAllotments = '" & DataGiorno & "'")
                                     If RsTOccupaz.NoMatch = False Then
                                         If RsTOccupaz.Fields("Scaduto").Value <> "S" Then
                                             If FlagCA = 1 Then
@@ -846,7 +845,7 @@ Partial Module SH_IB_routine
                             End If
                         End If
 
-                        RsDispTipiCamPre.FindFirst("NumeroHotel = " & NumSHAppog & " and AMT = '" & SerieAA & TipoCamTmp & "'")
+                        RsDispTipiCamPre.FindFirst("NumeroHotel = " & NumeroHotel & " and AMT = '" & SerieAA & TipoCamTmp & "'")
                         If RsDispTipiCamPre.NoMatch = False Then
                             RsDispTipiCamPre.Edit()
                             RsDispTipiCamPre.Fields("Libere").Value = StringaApp
@@ -859,7 +858,7 @@ Partial Module SH_IB_routine
                         ' Only AmtDisp changes for the allotment type's row; the other columns are
                         ' written back as they were read.
                         If TipoCamTmp.Trim <> TipoCameraCambio.Trim Then
-                            RsDispTipi.FindFirst("NumeroHotel = " & NumSHAppog & " and AMT = '" & SerieAA & TipoCameraCambio & "'")
+                            RsDispTipi.FindFirst("NumeroHotel = " & NumeroHotel & " and AMT = '" & SerieAA & TipoCameraCambio & "'")
                             If RsDispTipi.NoMatch = False Then
                                 RsDispTipi.Edit()
                                 RsDispTipi.Fields("Libere").Value = Libere
@@ -871,9 +870,9 @@ Partial Module SH_IB_routine
                         End If
 
                     Loop
-                    aa = aa5
-                    mm = aa6
-                    anno = anno5
+                    aa = aaInizio
+                    mm = mmInizio
+                    anno = annoInizio
                     RsCamere.FindNext("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & Codice & " and NumeroPersone > 0")
                 Loop
             End If
