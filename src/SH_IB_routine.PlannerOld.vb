@@ -18,7 +18,7 @@ Partial Module SH_IB_routine
         Dim FineGG As Integer, FineMM As Integer, FineAA As Integer
         Dim tmpinizgg As Integer, tmpinizmm As Integer, tmpinizaa As Integer
         Dim LTA As String, LTCODE As String, LTCLI As String
-        Dim LTCOL As String, LTGREEN As String, LTBLUE As String, ABit As String
+        Dim LTCOL As String, LTGREEN As String, LTBLUE As String, UtenteLegenda As String
         Dim InizArrivo As String, FineArrivo As String
         Dim TmpCliente As String
         Dim ColRosso As Integer, ColVerde As Integer, ColBlu As Integer
@@ -32,12 +32,12 @@ Partial Module SH_IB_routine
         Dim CamereP As Integer
         Dim CamereAll As Integer
         Dim Tipo_col As String
-        Dim CoppiaAMC As String
-        Dim CoppiaAMT As Long
+        Dim DataGiorno As String
+        Dim CodiceLegenda As Long
         Dim ChiaveTP_DispTp As String
-        Dim InizioClie As Integer, TmpCliente1 As String, TmpSaveLtcliente As String
-        Dim TmpSaveTipoPrenotaz As String
-        Dim InizioMMP As Integer, CameraPRen As Integer, TotCameraPRen As Integer, AMTPren As Integer
+        Dim InizioClie As Integer, TipoPrenotazione As String, TipoCameraCambio As String
+        Dim RifTipoColore As String
+        Dim InizioMMP As Integer, CameraPRen As Integer, TotCameraPRen As Integer, NumeroHotel As Integer
         Dim TipoPren As String
         Dim tmpcodice As String
         Dim AggLibere As String = "N"
@@ -78,28 +78,28 @@ Partial Module SH_IB_routine
                 TbSchedaP.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & Codice)
                 If Not TbSchedaP.NoMatch Then
                     TipoPren = TbSchedaP.Fields("TipoPrenotazione").Value
-                    TmpSaveTipoPrenotaz = Trim$(CercaTipoColore(TbSchedaP.Fields("Commento").Value))
+                    RifTipoColore = Trim$(CercaTipoColore(TbSchedaP.Fields("Commento").Value))
                     ' A company booking with no colour type in its comment uses the legend row "D"
                     ' plus the company code. A colour type from the comment overrides that and
                     ' uses legend code 6. With neither, " " and 0 select the default legend row.
                     If TbSchedaP.Fields("CodiceDitta").Value > 0 Then
-                        CoppiaAMT = TbSchedaP.Fields("CodiceDitta").Value
-                        If TmpSaveTipoPrenotaz = "" Then
+                        CodiceLegenda = TbSchedaP.Fields("CodiceDitta").Value
+                        If RifTipoColore = "" Then
                             'DITTE 20040315
-                            ABit = "D"
+                            UtenteLegenda = "D"
                         Else
-                            ABit = TmpSaveTipoPrenotaz
+                            UtenteLegenda = RifTipoColore
                             'DITTE 20040315 e 20050401
-                            CoppiaAMT = 6
+                            CodiceLegenda = 6
                         End If
                     Else
-                        If TmpSaveTipoPrenotaz > "" Then
-                            ABit = TmpSaveTipoPrenotaz
+                        If RifTipoColore > "" Then
+                            UtenteLegenda = RifTipoColore
                             'DITTE 20040315 e 20050401
-                            CoppiaAMT = 6
+                            CodiceLegenda = 6
                         Else
-                            ABit = " "
-                            CoppiaAMT = 0
+                            UtenteLegenda = " "
+                            CodiceLegenda = 0
                         End If
                     End If
                     Tipo_col = "CONFE"
@@ -128,7 +128,7 @@ Partial Module SH_IB_routine
                     If TipoPren <> "Z" Then
                         ' Exact legend row first, then the default row for the type. If neither
                         ' exists, the colours stay 0 and the days are written as "000".
-                        TbLegenda.FindFirst("Tipo = '" & Tipo_col & "' and Utente = '" & Replace(ABit, "'", "''") & "' and Codice = " & CoppiaAMT)
+                        TbLegenda.FindFirst("Tipo = '" & Tipo_col & "' and Utente = '" & Replace(UtenteLegenda, "'", "''") & "' and Codice = " & CodiceLegenda)
                         If Not TbLegenda.NoMatch Then
                             ColRosso = TbLegenda.Fields("Rosso").Value
                             ColVerde = TbLegenda.Fields("Verde").Value
@@ -232,7 +232,7 @@ Partial Module SH_IB_routine
                                 If InizioAA = FineAA And InizioMM = FineMM Then
                                     ' The departure day is excluded. Example: arrival day 5 and
                                     ' departure day 8 write days 5, 6 and 7.
-                                    For Punt = InizioGG To Val(FineGG) - 1
+                                    For Punt = InizioGG To FineGG - 1
                                         If FlagCA = 0 Then
                                             ' The prefix covers the days before Punt and the
                                             ' suffix the days after it, so the field keeps its
@@ -263,7 +263,7 @@ Partial Module SH_IB_routine
                                 Else
                                     GiorniMese(2) = 28 + Bisestile(InizioAA)
                                     For Punt = InizioGG To GiorniMese(InizioMM)
-                                        If FlagCA = "0" Then
+                                        If FlagCA = 0 Then
                                             LTA = Left$(LTA, Punt - 1) & " " & Right$(LTA, 31 - Punt)
                                             LTCODE = Left$(LTCODE, (Punt - 1) * 5) & "00000" & Right$(LTCODE, (31 - Punt) * 5)
                                             LTCLI = Left$(LTCLI, (Punt - 1) * 3) & "   " & Right$(LTCLI, (31 - Punt) * 3)
@@ -285,14 +285,11 @@ Partial Module SH_IB_routine
                                     Next
                                     ' Moves to the first day of the next month and rolls the year
                                     ' after December.
-                                    InizioGG = "01"
-                                    InizioMM = Trim$(Str$(Val(InizioMM) + 1))
-                                    If Val(InizioMM) > 12 Then
-                                        InizioMM = "01"
-                                        InizioAA = Trim$(Str$(Val(InizioAA) + 1))
-                                    End If
-                                    If Len(InizioMM) < 2 Then
-                                        InizioMM = "0" & InizioMM
+                                    InizioGG = 1
+                                    InizioMM = InizioMM + 1
+                                    If InizioMM > 12 Then
+                                        InizioMM = 1
+                                        InizioAA = InizioAA + 1
                                     End If
                                 End If
                                 TbMonitor.Fields("Uso").Value = LTA
@@ -307,14 +304,14 @@ Partial Module SH_IB_routine
                         End While
                     End If
 
-                    ' TmpCliente1 keeps the unmapped booking type. TipoPren has been rewritten (D
+                    ' TipoPrenotazione keeps the unmapped booking type. TipoPren has been rewritten (D
                     ' to C, O to P, unknown to Z), so the counts below branch on C, D, O and R
                     ' from this copy. Any other type, T included, changes only Libere.
-                    TmpCliente1 = TbSchedaP.Fields("TipoPrenotazione").Value
+                    TipoPrenotazione = TbSchedaP.Fields("TipoPrenotazione").Value
                     TbCameraP.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & Codice & " and NumeroPersone > 0")
                     While Not TbCameraP.NoMatch
-                        TmpSaveLtcliente = TbCameraP.Fields("TipoCamera").Value
-                        AMTPren = TbCameraP.Fields("NumeroHotel").Value
+                        TipoCameraCambio = TbCameraP.Fields("TipoCamera").Value
+                        NumeroHotel = TbCameraP.Fields("NumeroHotel").Value
                         ' Only room rows of type D take their counted room type from the allotment
                         ' reference, when one exists.
                         If TbCameraP.Fields("TipoPrenotazione").Value = "D" Then
@@ -322,13 +319,13 @@ Partial Module SH_IB_routine
                             TbRifAllotP.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbCameraP.Fields("NumeroPrenotazione").Value & " and NumeroCamera = '" & Replace(Trim$(TbCameraP.Fields("NumeroCamera").Value), "'", "''") & "'")
                             'MODIFICA MULTIPROPERTY 20040408
                             If Not TbRifAllotP.NoMatch Then
-                                TmpSaveLtcliente = Trim$(TbRifAllotP.Fields("TipoCameraAll").Value)
+                                TipoCameraCambio = Trim$(TbRifAllotP.Fields("TipoCameraAll").Value)
                             End If
                         End If
                         ' For type R, counting starts at DataScadenza when it is filled in, valid
                         ' and later than arrival. Days before that date keep their counts. The
                         ' string comparison is valid only because both dates are yyyymmdd.
-                        If TmpCliente1 = "R" And TbSchedaP.Fields("DataScadenza").Value > "" And TbSchedaP.Fields("DataScadenza").Value > TbCameraP.Fields("DataArrivo").Value And ControllaData(Mid$(TbSchedaP.Fields("DataScadenza").Value, 7, 2) & "/" & Mid$(TbSchedaP.Fields("DataScadenza").Value, 5, 2) & "/" & Mid$(TbSchedaP.Fields("DataScadenza").Value, 1, 4)) = 1 Then
+                        If TipoPrenotazione = "R" And TbSchedaP.Fields("DataScadenza").Value > "" And TbSchedaP.Fields("DataScadenza").Value > TbCameraP.Fields("DataArrivo").Value And ControllaData(Mid$(TbSchedaP.Fields("DataScadenza").Value, 7, 2) & "/" & Mid$(TbSchedaP.Fields("DataScadenza").Value, 5, 2) & "/" & Mid$(TbSchedaP.Fields("DataScadenza").Value, 1, 4)) = 1 Then
                             InizArrivo = TbSchedaP.Fields("DataScadenza").Value
                         Else
                             InizArrivo = TbCameraP.Fields("DataArrivo").Value
@@ -338,13 +335,13 @@ Partial Module SH_IB_routine
                         If ControllaData(Mid$(InizArrivo, 7, 2) & "/" & Mid$(InizArrivo, 5, 2) & "/" & Mid$(InizArrivo, 1, 4)) = 0 Or ControllaData(Mid$(FineArrivo, 7, 2) & "/" & Mid$(FineArrivo, 5, 2) & "/" & Mid$(FineArrivo, 1, 4)) = 0 Then
                             ' For type R a bad date does not stop the routine; the room is counted
                             ' with whatever dates were read.
-                            If TmpCliente1 <> "R" Then
+                            If TipoPrenotazione <> "R" Then
                                 IntApp = MsgBox("Errore riscontrato nella Prenotazione n. " & TbCameraP.Fields("NumeroPrenotazione").Value, , "Errore")
                                 GoTo Chiusura
                             End If
                         End If
                         If ControllaDate(Mid$(InizArrivo, 7, 2) & "/" & Mid$(InizArrivo, 5, 2) & "/" & Mid$(InizArrivo, 1, 4), Mid$(FineArrivo, 7, 2) & "/" & Mid$(FineArrivo, 5, 2) & "/" & Mid$(FineArrivo, 1, 4)) = 0 Then
-                            If TmpCliente1 <> "R" Then
+                            If TipoPrenotazione <> "R" Then
                                 IntApp = MsgBox("Errore riscontrato nella Prenotazione n. " & TbCameraP.Fields("NumeroPrenotazione").Value, , "Errore")
                                 GoTo Chiusura
                             End If
@@ -379,7 +376,7 @@ Partial Module SH_IB_routine
                         tmpinizmm = InizioMM
                         tmpinizaa = InizioAA
 
-                        TbTipiCam.FindFirst("NumeroHotel = " & AMTPren & " and Sigla = '" & Replace(Trim$(TbCameraP.Fields("TipoCamera").Value), "'", "''") & "'")
+                        TbTipiCam.FindFirst("NumeroHotel = " & NumeroHotel & " and Sigla = '" & Replace(Trim$(TbCameraP.Fields("TipoCamera").Value), "'", "''") & "'")
                         ' From here TipoPren holds the room type sigla, not the booking type
                         ' letter.
                         TipoPren = Trim$(TbCameraP.Fields("TipoCamera").Value)
@@ -402,14 +399,14 @@ Partial Module SH_IB_routine
                             ' in TbMon, and its Allotment count takes the allotment change. When
                             ' the two types match, the same change goes to TpLTI2 on the booked
                             ' type's record.
-                            If Trim$(TipoPren) <> Trim$(TmpSaveLtcliente) Then
-                                TbMon.FindFirst("NumeroHotel = " & AMTPren & " and AMT = '" & ChiaveTP_DispTp & Replace(TmpSaveLtcliente, "'", "''") & "'")
+                            If Trim$(TipoPren) <> Trim$(TipoCameraCambio) Then
+                                TbMon.FindFirst("NumeroHotel = " & NumeroHotel & " and AMT = '" & ChiaveTP_DispTp & Replace(TipoCameraCambio, "'", "''") & "'")
                                 If TbMon.NoMatch Then
-                                    TbTipiCam.FindFirst("NumeroHotel = " & AMTPren & " and Sigla = '" & Replace(Trim$(TmpSaveLtcliente), "'", "''") & "'")
+                                    TbTipiCam.FindFirst("NumeroHotel = " & NumeroHotel & " and Sigla = '" & Replace(Trim$(TipoCameraCambio), "'", "''") & "'")
                                     CamereAll = TbTipiCam.Fields("Quantita").Value
                                     TbMon.AddNew()
-                                    TbMon.Fields("NumeroHotel").Value = AMTPren
-                                    TbMon.Fields("AMT").Value = ChiaveTP_DispTp & TmpSaveLtcliente
+                                    TbMon.Fields("NumeroHotel").Value = NumeroHotel
+                                    TbMon.Fields("AMT").Value = ChiaveTP_DispTp & TipoCameraCambio
                                     '20040325 eliminata l'azzermaento delleù camere libere
                                     LibereTp = Space$(155)
                                     OccupateTp = Space$(155)
@@ -440,10 +437,10 @@ Partial Module SH_IB_routine
                             ' Reopened for every month so that a row added in an earlier month is
                             ' visible to FindFirst.
                             NewTbMon = DbDispo.OpenRecordset("DisponibilitàTipi", DAO.RecordsetTypeEnum.dbOpenDynaset)
-                            NewTbMon.FindFirst("NumeroHotel = " & AMTPren & " and AMT = '" & ChiaveTP_DispTp & Replace(TipoPren, "'", "''") & "'")
+                            NewTbMon.FindFirst("NumeroHotel = " & NumeroHotel & " and AMT = '" & ChiaveTP_DispTp & Replace(TipoPren, "'", "''") & "'")
                             If NewTbMon.NoMatch Then
                                 NewTbMon.AddNew()
-                                NewTbMon.Fields("NumeroHotel").Value = AMTPren
+                                NewTbMon.Fields("NumeroHotel").Value = NumeroHotel
                                 NewTbMon.Fields("AMT").Value = ChiaveTP_DispTp & TipoPren
                                 '20040325 eliminata l'azzermaento delleù camere libere
                                 TpLTC = Space$(155)
@@ -476,20 +473,20 @@ Partial Module SH_IB_routine
                                 For Punt = InizioGG To FineGG
                                     ' Builds a yyyymmdd day key for the Riserva lookups, for
                                     ' example "20240307".
-                                    CoppiaAMC = InizioAA
+                                    DataGiorno = InizioAA
                                     If InizioMM < 10 Then
-                                        CoppiaAMC = CoppiaAMC & "0" & Trim$(Str$(InizioMM))
+                                        DataGiorno = DataGiorno & "0" & Trim$(Str$(InizioMM))
                                     Else
-                                        CoppiaAMC = CoppiaAMC & Trim$(Str$(InizioMM))
+                                        DataGiorno = DataGiorno & Trim$(Str$(InizioMM))
                                     End If
                                     If Punt < 10 Then
-                                        CoppiaAMC = CoppiaAMC & "0" & Trim$(Str$(Punt))
+                                        DataGiorno = DataGiorno & "0" & Trim$(Str$(Punt))
                                     Else
-                                        CoppiaAMC = CoppiaAMC & Trim$(Str$(Punt))
+                                        DataGiorno = DataGiorno & Trim$(Str$(Punt))
                                     End If
-                                    If TmpCliente1 = "R" Then
+                                    If TipoPrenotazione = "R" Then
                                         '20050319
-                                        TbRiservaP.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & CoppiaAMC & "' and TipoCamere = '" & Replace(TipoPren, "'", "''") & "'")
+                                        TbRiservaP.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & DataGiorno & "' and TipoCamere = '" & Replace(TipoPren, "'", "''") & "'")
                                         ' If no Riserva row matches the day, CameraPRen and
                                         ' TotCameraPRen keep their last values. Before the first
                                         ' match, TotCameraPRen is 0.
@@ -507,8 +504,8 @@ Partial Module SH_IB_routine
                                     ' were already taken out of Libere by the allotment. Libere
                                     ' changes only for days whose Riserva row is marked expired or
                                     ' is missing.
-                                    If TmpCliente1 = "D" Then
-                                    ElseIf TmpCliente1 = "R" Then
+                                    If TipoPrenotazione = "D" Then
+                                    ElseIf TipoPrenotazione = "R" Then
                                         ' For R, Libere moves by TotaleCamere while the Allotment
                                         ' column moves by CamereNonUtilizzate.
                                         If FlagCA = 1 Then
@@ -523,10 +520,10 @@ Partial Module SH_IB_routine
                                             InizioMMP = InizioMMP + CameraPRen
                                         End If
                                     End If
-                                    If TmpCliente1 = "D" Then
+                                    If TipoPrenotazione = "D" Then
                                         ' This looks up the allotment that the D booking draws
                                         ' from (CodiceAllotment), not this booking.
-                                        TbRiservaSc.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("CodiceAllotment").Value & " and DataAllotments = '" & CoppiaAMC & "'")
+                                        TbRiservaSc.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("CodiceAllotment").Value & " and DataAllotments = '" & DataGiorno & "'")
                                         If Not TbRiservaSc.NoMatch Then
                                             If TbRiservaSc.Fields("Scaduto").Value = "S" Then
                                                 If FlagCA = 1 Then
@@ -546,7 +543,7 @@ Partial Module SH_IB_routine
                                     ' Written back right-aligned, so a count must fit in 5
                                     ' characters including any minus sign.
                                     TpLTC = Left$(TpLTC, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(InizioMMP)))) & Trim$(Str$(InizioMMP)) & Right$(TpLTC, (31 - Punt) * 5)
-                                    If TmpCliente1 = "C" Then
+                                    If TipoPrenotazione = "C" Then
                                         InizioMMP = Val(Mid$(TpLTC1, 1 + ((Punt - 1) * 5), 5))
                                         If FlagCA = 1 Then
                                             InizioMMP = InizioMMP + CameraPRen
@@ -554,7 +551,7 @@ Partial Module SH_IB_routine
                                             InizioMMP = InizioMMP + (-CameraPRen)
                                         End If
                                         TpLTC1 = Left$(TpLTC1, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(InizioMMP)))) & Trim$(Str$(InizioMMP)) & Right$(TpLTC1, (31 - Punt) * 5)
-                                    ElseIf TmpCliente1 = "D" Then
+                                    ElseIf TipoPrenotazione = "D" Then
                                         InizioMMP = Val(Mid$(TpLTC1, 1 + ((Punt - 1) * 5), 5))
                                         If FlagCA = 1 Then
                                             InizioMMP = InizioMMP + CameraPRen
@@ -568,13 +565,13 @@ Partial Module SH_IB_routine
                                         ' each day's rooms are counted in either Libere or
                                         ' Allotment, never both.
                                         If AggLibere <> "S" Then
-                                            If Trim$(TipoPren) <> Trim$(TmpSaveLtcliente) Then
+                                            If Trim$(TipoPren) <> Trim$(TipoCameraCambio) Then
                                                 InizioMMP = Val(Mid$(AllotTP, 1 + ((Punt - 1) * 5), 5))
                                             Else
                                                 InizioMMP = Val(Mid$(TpLTI2, 1 + ((Punt - 1) * 5), 5))
                                             End If
                                             'FINE MODIFICA AGGIORNAMENTO LIBERE ALLOTMENT 20040706
-                                            TbRiservaSc.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("CodiceAllotment").Value & " and DataAllotments = '" & CoppiaAMC & "'")
+                                            TbRiservaSc.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("CodiceAllotment").Value & " and DataAllotments = '" & DataGiorno & "'")
                                             If Not TbRiservaSc.NoMatch Then
                                                 If TbRiservaSc.Fields("Scaduto").Value <> "S" Then
                                                     If FlagCA = 1 Then
@@ -584,13 +581,13 @@ Partial Module SH_IB_routine
                                                     End If
                                                 End If
                                             End If
-                                            If Trim$(TipoPren) <> Trim$(TmpSaveLtcliente) Then
+                                            If Trim$(TipoPren) <> Trim$(TipoCameraCambio) Then
                                                 AllotTP = Left$(AllotTP, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(InizioMMP)))) & Trim$(Str$(InizioMMP)) & Right$(AllotTP, (31 - Punt) * 5)
                                             Else
                                                 TpLTI2 = Left$(TpLTI2, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(InizioMMP)))) & Trim$(Str$(InizioMMP)) & Right$(TpLTI2, (31 - Punt) * 5)
                                             End If
                                         End If
-                                    ElseIf TmpCliente1 = "O" Then
+                                    ElseIf TipoPrenotazione = "O" Then
                                         InizioMMP = Val(Mid$(TpLTC2, 1 + ((Punt - 1) * 5), 5))
                                         If FlagCA = 1 Then
                                             InizioMMP = InizioMMP + CameraPRen
@@ -598,7 +595,7 @@ Partial Module SH_IB_routine
                                             InizioMMP = InizioMMP + (-CameraPRen)
                                         End If
                                         TpLTC2 = Left$(TpLTC2, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(InizioMMP)))) & Trim$(Str$(InizioMMP)) & Right$(TpLTC2, (31 - Punt) * 5)
-                                    ElseIf TmpCliente1 = "R" Then
+                                    ElseIf TipoPrenotazione = "R" Then
                                         InizioMMP = Val(Mid$(TpLTI2, 1 + ((Punt - 1) * 5), 5))
                                         If FlagCA = 1 Then
                                             InizioMMP = InizioMMP + CameraPRen
@@ -622,29 +619,29 @@ Partial Module SH_IB_routine
                                     GiorniMese(2) = 28
                                 End If
                                 For Punt = InizioGG To GiorniMese(InizioMM)
-                                    CoppiaAMC = InizioAA
+                                    DataGiorno = InizioAA
                                     If InizioMM < 10 Then
-                                        CoppiaAMC = CoppiaAMC & "0" & Trim$(Str$(InizioMM))
+                                        DataGiorno = DataGiorno & "0" & Trim$(Str$(InizioMM))
                                     Else
-                                        CoppiaAMC = CoppiaAMC & Trim$(Str$(InizioMM))
+                                        DataGiorno = DataGiorno & Trim$(Str$(InizioMM))
                                     End If
                                     If Punt < 10 Then
-                                        CoppiaAMC = CoppiaAMC & "0" & Trim$(Str$(Punt))
+                                        DataGiorno = DataGiorno & "0" & Trim$(Str$(Punt))
                                     Else
-                                        CoppiaAMC = CoppiaAMC & Trim$(Str$(Punt))
+                                        DataGiorno = DataGiorno & Trim$(Str$(Punt))
                                     End If
                                     'MODIFICA 20040316
-                                    If TmpCliente1 = "R" Then
+                                    If TipoPrenotazione = "R" Then
                                         '20050319
-                                        TbRiservaP.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & CoppiaAMC & "' and TipoCamere = '" & Replace(TipoPren, "'", "''") & "'")
+                                        TbRiservaP.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & DataGiorno & "' and TipoCamere = '" & Replace(TipoPren, "'", "''") & "'")
                                         If Not TbRiservaP.NoMatch Then
                                             CameraPRen = IIf(TbRiservaP.Fields("CamereNonUtilizzate").Value > 0, TbRiservaP.Fields("CamereNonUtilizzate").Value, 0)
                                             TotCameraPRen = TbRiservaP.Fields("TotaleCamere").Value
                                         End If
                                     End If
                                     InizioMMP = Val(Mid$(TpLTC, 1 + ((Punt - 1) * 5), 5))
-                                    If TmpCliente1 = "D" Then
-                                    ElseIf TmpCliente1 = "R" Then
+                                    If TipoPrenotazione = "D" Then
+                                    ElseIf TipoPrenotazione = "R" Then
                                         If FlagCA = 1 Then
                                             InizioMMP = InizioMMP + (-TotCameraPRen)
                                         Else
@@ -657,9 +654,9 @@ Partial Module SH_IB_routine
                                             InizioMMP = InizioMMP + CameraPRen
                                         End If
                                     End If
-                                    If TmpCliente1 = "D" Then
+                                    If TipoPrenotazione = "D" Then
                                         'MODIFICA 20040316
-                                        TbRiservaSc.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("CodiceAllotment").Value & " and DataAllotments = '" & CoppiaAMC & "'")
+                                        TbRiservaSc.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("CodiceAllotment").Value & " and DataAllotments = '" & DataGiorno & "'")
                                         If Not TbRiservaSc.NoMatch Then
                                             If TbRiservaSc.Fields("Scaduto").Value = "S" Then
                                                 If FlagCA = 1 Then
@@ -678,7 +675,7 @@ Partial Module SH_IB_routine
                                         End If
                                     End If
                                     TpLTC = Left$(TpLTC, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(InizioMMP)))) & Trim$(Str$(InizioMMP)) & Right$(TpLTC, (31 - Punt) * 5)
-                                    If TmpCliente1 = "C" Then
+                                    If TipoPrenotazione = "C" Then
                                         InizioMMP = Val(Mid$(TpLTC1, 1 + ((Punt - 1) * 5), 5))
                                         If FlagCA = 1 Then
                                             InizioMMP = InizioMMP + CameraPRen
@@ -686,7 +683,7 @@ Partial Module SH_IB_routine
                                             InizioMMP = InizioMMP + (-CameraPRen)
                                         End If
                                         TpLTC1 = Left$(TpLTC1, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(InizioMMP)))) & Trim$(Str$(InizioMMP)) & Right$(TpLTC1, (31 - Punt) * 5)
-                                    ElseIf TmpCliente1 = "D" Then
+                                    ElseIf TipoPrenotazione = "D" Then
                                         InizioMMP = Val(Mid$(TpLTC1, 1 + ((Punt - 1) * 5), 5))
                                         If FlagCA = 1 Then
                                             InizioMMP = InizioMMP + CameraPRen
@@ -695,13 +692,13 @@ Partial Module SH_IB_routine
                                         End If
                                         TpLTC1 = Left$(TpLTC1, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(InizioMMP)))) & Trim$(Str$(InizioMMP)) & Right$(TpLTC1, (31 - Punt) * 5)
                                         If AggLibere <> "S" Then
-                                            If Trim$(TipoPren) <> Trim$(TmpSaveLtcliente) Then
+                                            If Trim$(TipoPren) <> Trim$(TipoCameraCambio) Then
                                                 InizioMMP = Val(Mid$(AllotTP, 1 + ((Punt - 1) * 5), 5))
                                             Else
                                                 InizioMMP = Val(Mid$(TpLTI2, 1 + ((Punt - 1) * 5), 5))
                                             End If
                                             'MODIFICA 20040316
-                                            TbRiservaSc.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("CodiceAllotment").Value & " and DataAllotments = '" & CoppiaAMC & "'")
+                                            TbRiservaSc.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & TbSchedaP.Fields("CodiceAllotment").Value & " and DataAllotments = '" & DataGiorno & "'")
                                             If Not TbRiservaSc.NoMatch Then
                                                 If TbRiservaSc.Fields("Scaduto").Value <> "S" Then
                                                     If FlagCA = 1 Then
@@ -711,13 +708,13 @@ Partial Module SH_IB_routine
                                                     End If
                                                 End If
                                             End If
-                                            If Trim$(TipoPren) <> Trim$(TmpSaveLtcliente) Then
+                                            If Trim$(TipoPren) <> Trim$(TipoCameraCambio) Then
                                                 AllotTP = Left$(AllotTP, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(InizioMMP)))) & Trim$(Str$(InizioMMP)) & Right$(AllotTP, (31 - Punt) * 5)
                                             Else
                                                 TpLTI2 = Left$(TpLTI2, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(InizioMMP)))) & Trim$(Str$(InizioMMP)) & Right$(TpLTI2, (31 - Punt) * 5)
                                             End If
                                         End If
-                                    ElseIf TmpCliente1 = "O" Then
+                                    ElseIf TipoPrenotazione = "O" Then
 
                                         InizioMMP = Val(Mid$(TpLTC2, 1 + ((Punt - 1) * 5), 5))
 
@@ -727,7 +724,7 @@ Partial Module SH_IB_routine
                                             InizioMMP = InizioMMP + (-CameraPRen)
                                         End If
                                         TpLTC2 = Left$(TpLTC2, (Punt - 1) * 5) & Space$(5 - Len(Trim$(Str$(InizioMMP)))) & Trim$(Str$(InizioMMP)) & Right$(TpLTC2, (31 - Punt) * 5)
-                                    ElseIf TmpCliente1 = "R" Then
+                                    ElseIf TipoPrenotazione = "R" Then
                                         InizioMMP = Val(Mid$(TpLTI2, 1 + ((Punt - 1) * 5), 5))
                                         If FlagCA = 1 Then
                                             InizioMMP = InizioMMP + CameraPRen
@@ -750,7 +747,7 @@ Partial Module SH_IB_routine
                             ' after AddNew and Update DAO does not leave it current. Only Libere,
                             ' Confermate, Opzionate and Allotment are written back; Occupate on an
                             ' existing record is never changed.
-                            NewTbMon.FindFirst("NumeroHotel = " & AMTPren & " and AMT = '" & ChiaveTP_DispTp & Replace(TipoPren, "'", "''") & "'")
+                            NewTbMon.FindFirst("NumeroHotel = " & NumeroHotel & " and AMT = '" & ChiaveTP_DispTp & Replace(TipoPren, "'", "''") & "'")
                             If Not NewTbMon.NoMatch Then
                                 NewTbMon.Edit()
                                 NewTbMon.Fields("Libere").Value = TpLTC
@@ -761,8 +758,8 @@ Partial Module SH_IB_routine
                             End If
                             ' The allotment type's record is written only when it differs from the
                             ' booked type. Otherwise its changes are already in TpLTI2.
-                            If Trim$(TipoPren) <> Trim$(TmpSaveLtcliente) Then
-                                TbMon.FindFirst("NumeroHotel = " & AMTPren & " and AMT = '" & ChiaveTP_DispTp & Replace(TmpSaveLtcliente, "'", "''") & "'")
+                            If Trim$(TipoPren) <> Trim$(TipoCameraCambio) Then
+                                TbMon.FindFirst("NumeroHotel = " & NumeroHotel & " and AMT = '" & ChiaveTP_DispTp & Replace(TipoCameraCambio, "'", "''") & "'")
                                 If Not TbMon.NoMatch Then
                                     TbMon.Edit()
                                     TbMon.Fields("Libere").Value = LibereTp
