@@ -1,4 +1,4 @@
-' The text, date and web rules the jobs rest on.
+' The text, date and web rules the program rests on.
 Public Class RuleTests
     Inherits DataTest
 

@@ -1,4 +1,4 @@
-' The parts every job rests on: making the databases, the booking counter and translated text.
+' The parts the whole program rests on: making the databases, the booking counter and translated text.
 Public Class StartTests
     Inherits DataTest
 
